@@ -11,7 +11,7 @@ Imports System.Windows.Forms.AxHost
 Partial Public Class FormWebScrapper
     Inherits System.Windows.Forms.Form
 
-    Private Async Sub btnSkybetFootball_Click(sender As Object, e As EventArgs)
+    Private Async Sub btnSkybetFootball_Click(sender As Object, e As EventArgs) Handles btnSkybetFootball.Click
         ' The prompt appears before any parsing, even when the pasted text yields no rows.
         Dim res = MessageBox.Show("Clear existing data before adding?", "DataGridView1", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         Dim lines As String() = tbxCopyFromPage.Text.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
@@ -157,7 +157,7 @@ Partial Public Class FormWebScrapper
     End Sub
 
     ' Skybet Handling for Coupon market TTS 2 Goals
-    Private Async Sub btnSkybetFootballTTS2G_Click(sender As Object, e As EventArgs)
+    Private Async Sub btnSkybetFootballTTS2G_Click(sender As Object, e As EventArgs) Handles btnSkybetFootballTTS2G.Click
 
         Dim lines As String() = tbxCopyFromPage.Text.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
         Dim lTokens As New List(Of String)
