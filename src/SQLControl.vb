@@ -27,6 +27,8 @@ Public Class SQLControl
     End Function
 
     Sub Query(ByVal Query As String)
+        RecordCount = 0
+        Exception = Nothing
         Try
             SQLCon.Open()
             SQLCmd = New SqlCommand(Query, SQLCon)
@@ -38,13 +40,14 @@ Public Class SQLControl
             Params.Clear()
             SQLDA = New SqlDataAdapter(SQLCmd)
             SQLDataset = New DataSet
-            SQLDA.Fill(SQLDataset)
+            RecordCount = SQLDA.Fill(SQLDataset)
             SQLCon.Close()
         Catch ex As Exception
             ' Closing after a failure lets the next Open on this shared connection succeed.
             If SQLCon.State = ConnectionState.Open Then
                 SQLCon.Close()
             End If
+            Exception = ex.Message
             MsgBox(ex.Message)
         End Try
     End Sub

@@ -5,25 +5,17 @@
 Public Class FormWebScrapperTests
     Private ReadOnly Today As String = Date.Now.ToString("yyyy-MM-dd")
     Private ReadOnly Tomorrow As String = Date.Now.AddDays(1).ToString("yyyy-MM-dd")
-    Private BoxCaption As String
 
     Private Shared Function Lines(ParamArray tokens As String()) As String
         Return String.Join(vbLf, tokens)
     End Function
 
-    ' Pastes the text, clicks the button and answers the first message box shown.
-    Private Sub PasteAndClick(form As Form, text As String, button As String, Optional answer As DialogResult = DialogResult.OK)
-        BoxCaption = Nothing
+    ' Pastes the text, clicks the button and gives the answer to the message box it shows.
+    Private Shared Sub PasteAndClick(form As Form, text As String, button As String, Optional answer As DialogResult = DialogResult.OK)
         form.Controls("tbxCopyFromPage").Text = text
-        Dim timer As New Timer With {.Interval = 100}
-        AddHandler timer.Tick, Sub()
-                                   For Each box In Application.OpenForms.Cast(Of Form)().ToList()
-                                       If box IsNot form Then BoxCaption = box.Text : box.DialogResult = answer : timer.Stop()
-                                   Next
-                               End Sub
-        timer.Start()
-        CType(form.Controls(button), Button).PerformClick()
-        timer.Dispose()
+        Using Answering(answer)
+            CType(form.Controls(button), Button).PerformClick()
+        End Using
     End Sub
 
     Private Shared Function Rows(form As Form) As List(Of String)
@@ -86,7 +78,7 @@ Public Class FormWebScrapperTests
             Assert.Equal(expected, Rows(form))
 
             PasteAndClick(form, Lines("Premier League", "Yes", "No", "Stats", "Roma", "Lazio", "Today", "20:00", "1/1", "4/5"), "btnSkybetFootballTTS2G")
-            Assert.Equal("Unknown Market", BoxCaption)
+            Assert.Equal("Unknown Market", LastCaption)
             Assert.Equal(expected, Rows(form))
         End Using
     End Sub
