@@ -192,11 +192,11 @@ Module Program
         Next
         w.Write(CByte(&H81)) : w.Write(CUShort(types.Length))
         For i = 0 To types.Length - 1
-            w.Write(0UI) : w.Write(CUShort(1)) ' user type, nullable
+            w.Write(0UI) : w.Write(CUShort(1)) : w.Write(types(i)) ' user type, nullable, type
             If types(i) = &HE7 Then
-                w.Write(types(i)) : w.Write(UShort.MaxValue) : w.Write(Collation)
+                w.Write(UShort.MaxValue) : w.Write(Collation)
             Else
-                w.Write(types(i)) : w.Write(CByte(8))
+                w.Write(CByte(8))
             End If
             WriteName(w, reader.GetName(i))
         Next
@@ -234,7 +234,7 @@ Module Program
         w.Write(CByte(text.Length)) : w.Write(Encoding.Unicode.GetBytes(text))
     End Sub
 
-    ' DONE, DONEPROC or DONEINPROC: status, current command, row count.
+    ' DONE or DONEPROC: status, current command, row count.
     Function Done(token As Byte, status As Integer, count As Long) As Byte()
         Dim buffer As New MemoryStream, w As New BinaryWriter(buffer)
         w.Write(token) : w.Write(CUShort(status)) : w.Write(CUShort(0)) : w.Write(count)
