@@ -21,7 +21,9 @@ Partial Public Class FormWebScrapper
             lTokens.Add(line.Trim())
         Next
 
-        If DataGridView1.Columns.Count = 0 Then
+        ' The other button's columns, and the rows under them, give way to this market's.
+        If Not DataGridView1.Columns.Contains("NoOdds") Then
+            DataGridView1.Columns.Clear()
             DataGridView1.Columns.Add("League", "League")
             DataGridView1.Columns.Add("Match", "Match")
             DataGridView1.Columns.Add("YesOdds", "Yes Odds")
@@ -185,9 +187,10 @@ Partial Public Class FormWebScrapper
             Exit Sub
         End If
 
-        ' Columns are built only on an empty grid. The merge below reads the cells named "Match"
-        ' and "AwayYes", so it needs this layout.
-        If DataGridView1.Columns.Count = 0 Then
+        ' The merge below reads the cells named "Match" and "AwayYes", so the other button's
+        ' columns, and the rows under them, give way to this layout.
+        If Not DataGridView1.Columns.Contains("AwayYes") Then
+            DataGridView1.Columns.Clear()
             DataGridView1.Columns.Add("League", "League")
             DataGridView1.Columns.Add("Match", "Match")
             DataGridView1.Columns.Add("HomeYes", "Home Yes Odds")

@@ -48,6 +48,7 @@ Public Class SQLControl
                 SQLCon.Close()
             End If
             Exception = ex.Message
+            Params.Clear()
             MsgBox(ex.Message)
         End Try
     End Sub

@@ -61,6 +61,11 @@ Public Class FormWebScrapperTests
             Assert.Equal(4, Rows(form).Count)
             PasteAndClick(form, oneMatch, "btnSkybetFootball", DialogResult.Yes)
             Assert.Equal({"Serie A|Roma v Lazio|1/1|4/5|" & Today & " 20:00"}, Rows(form))
+
+            ' The other button's pastes lay the grid out for their market, so the away odds merge.
+            PasteAndClick(form, Lines("Home Team To Score 2+ Goals", "Serie A", "Yes", "No", "Stats", "Roma", "Lazio", "Today", "20:00", "2/1", "1/3"), "btnSkybetFootballTTS2G", DialogResult.No)
+            PasteAndClick(form, Lines("Away Team To Score 2+ Goals", "Serie A", "Yes", "No", "Stats", "Roma", "Lazio", "Today", "20:00", "4/1", "1/8"), "btnSkybetFootballTTS2G")
+            Assert.Equal({"Serie A|Roma v Lazio|2/1|4/1|" & Today & " 20:00"}, Rows(form))
         End Using
     End Sub
 
@@ -77,9 +82,15 @@ Public Class FormWebScrapperTests
                             "Premier League|Leeds v Everton||5/1|" & Tomorrow & " 15:00"}
             Assert.Equal(expected, Rows(form))
 
-            PasteAndClick(form, Lines("Premier League", "Yes", "No", "Stats", "Roma", "Lazio", "Today", "20:00", "1/1", "4/5"), "btnSkybetFootballTTS2G")
+            Dim yesNo = Lines("Premier League", "Yes", "No", "Stats", "Roma", "Lazio", "Today", "20:00", "1/1", "4/5")
+            PasteAndClick(form, yesNo, "btnSkybetFootballTTS2G")
             Assert.Equal("Unknown Market", LastCaption)
             Assert.Equal(expected, Rows(form))
+
+            ' A Yes/No paste puts its odds under its own headings, not under the home and away ones.
+            PasteAndClick(form, yesNo, "btnSkybetFootball", DialogResult.No)
+            Assert.Equal({"Premier League|Roma v Lazio|1/1|4/5|" & Today & " 20:00"}, Rows(form))
+            Assert.Equal("No Odds", CType(form.Controls("DataGridView1"), DataGridView).Columns(3).HeaderText)
         End Using
     End Sub
 End Class
