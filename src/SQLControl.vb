@@ -11,8 +11,7 @@ Public Class SQLControl
     Public Exception As String
 
     Sub AddParam(ByVal Name As String, ByVal Value As Object)
-        Dim temp As New SqlParameter(Name, Value)
-        Params.Add(temp)
+        Params.Add(New SqlParameter(Name, Value))
     End Sub
 
     Function HasConnection() As Boolean
