@@ -111,9 +111,8 @@ Partial Public Class FormWebScrapper
                rxOdds.IsMatch(sNoOdds) Then
 
                     ' ── Parse date/time
-                    Dim day As String = sDateTime.ToLower
                     Dim rdt As Date
-                    Select Case day
+                    Select Case sDateTime.ToLower
                         Case "today" : rdt = today
                         Case "tomorrow" : rdt = today.AddDays(1)
                         Case Else
@@ -252,9 +251,8 @@ Partial Public Class FormWebScrapper
                    rxOdds.IsMatch(sYesOdds) AndAlso
                    rxOdds.IsMatch(sNoOdds) Then
 
-                    Dim day As String = sDateTime.ToLower
                     Dim rdt As Date
-                    Select Case day
+                    Select Case sDateTime.ToLower
                         Case "today" : rdt = today
                         Case "tomorrow" : rdt = today.AddDays(1)
                         Case Else
