@@ -100,7 +100,7 @@ Partial Public Class FormWebScrapper
 
                 Dim sHome As String = blockTokens(bt)
                 Dim sAway As String = blockTokens(bt + 1)
-                Dim sDateTime As String = blockTokens(bt + 2)
+                Dim sDate As String = blockTokens(bt + 2)
                 Dim sTime As String = blockTokens(bt + 3)
                 Dim sYesOdds As String = blockTokens(bt + 4)
                 Dim sNoOdds As String = blockTokens(bt + 5)
@@ -112,15 +112,15 @@ Partial Public Class FormWebScrapper
 
                     ' ── Parse date/time
                     Dim rdt As Date
-                    Select Case sDateTime.ToLower
+                    Select Case sDate.ToLower
                         Case "today" : rdt = today
                         Case "tomorrow" : rdt = today.AddDays(1)
                         Case Else
                             ' TryParse uses the current culture first. If it fails, the invariant
                             ' formats are tried, for example "Sat 14 Sep" or "14 Sep", which take
                             ' the current year. Text that neither accepts falls back to today.
-                            If Not Date.TryParse(sDateTime, rdt) Then
-                                If Not Date.TryParseExact(sDateTime, New String() {"ddd d MMM", "d MMM", "ddd dd MMM"},
+                            If Not Date.TryParse(sDate, rdt) Then
+                                If Not Date.TryParseExact(sDate, New String() {"ddd d MMM", "d MMM", "ddd dd MMM"},
                                                   CultureInfo.InvariantCulture,
                                                   DateTimeStyles.None, rdt) Then
                                     rdt = today
@@ -129,7 +129,7 @@ Partial Public Class FormWebScrapper
                     End Select
                     ' For example, "Tomorrow" with "19:45" gives tomorrow's date as yyyy-MM-dd
                     ' followed by " 19:45".
-                    Dim sDateTimex As String = rdt.ToString("yyyy-MM-dd") & " " & sTime
+                    Dim sDateTime As String = rdt.ToString("yyyy-MM-dd") & " " & sTime
 
                     ' ── Write to DataGridView
                     DataGridView1.Rows.Add(New Object() {
@@ -137,7 +137,7 @@ Partial Public Class FormWebScrapper
                     sHome & " v " & sAway,
                     sYesOdds,
                     sNoOdds,
-                    sDateTimex
+                    sDateTime
                 })
 
                     ' A valid row consumes all six tokens. Otherwise the scan moves on by one
@@ -241,7 +241,7 @@ Partial Public Class FormWebScrapper
 
                 Dim sHome As String = blockTokens(bt)
                 Dim sAway As String = blockTokens(bt + 1)
-                Dim sDateTime As String = blockTokens(bt + 2)
+                Dim sDate As String = blockTokens(bt + 2)
                 Dim sTime As String = blockTokens(bt + 3)
                 Dim sYesOdds As String = blockTokens(bt + 4)
                 Dim sNoOdds As String = blockTokens(bt + 5)
@@ -252,26 +252,26 @@ Partial Public Class FormWebScrapper
                    rxOdds.IsMatch(sNoOdds) Then
 
                     Dim rdt As Date
-                    Select Case sDateTime.ToLower
+                    Select Case sDate.ToLower
                         Case "today" : rdt = today
                         Case "tomorrow" : rdt = today.AddDays(1)
                         Case Else
-                            If Not Date.TryParse(sDateTime, rdt) Then
-                                If Not Date.TryParseExact(sDateTime, New String() {"ddd d MMM", "d MMM", "ddd dd MMM"},
+                            If Not Date.TryParse(sDate, rdt) Then
+                                If Not Date.TryParseExact(sDate, New String() {"ddd d MMM", "d MMM", "ddd dd MMM"},
                                                   CultureInfo.InvariantCulture,
                                                   DateTimeStyles.None, rdt) Then
                                     rdt = today
                                 End If
                             End If
                     End Select
-                    Dim sDateTimex As String = rdt.ToString("yyyy-MM-dd") & " " & sTime
+                    Dim sDateTime As String = rdt.ToString("yyyy-MM-dd") & " " & sTime
                     Dim sMatch As String = sHome & " v " & sAway
 
                     ' Home rows leave Away Yes Odds blank so a later away paste can fill it in.
                     If blnMarketHome Then
                         ' Home market: simple add
                         DataGridView1.Rows.Add(New Object() {
-                            sLeague, sMatch, sYesOdds, "", sDateTimex
+                            sLeague, sMatch, sYesOdds, "", sDateTime
                         })
                     Else
                         ' Match row from the home market then insert away odds
@@ -300,7 +300,7 @@ Partial Public Class FormWebScrapper
                             ' Yes Odds cell. A later home paste will not merge into it and adds a
                             ' second row.
                             DataGridView1.Rows.Add(New Object() {
-                                sLeague, sMatch, "", sYesOdds, sDateTimex
+                                sLeague, sMatch, "", sYesOdds, sDateTime
                             })
                         End If
                     End If
